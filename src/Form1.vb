@@ -83,7 +83,7 @@ Partial Public Class Form1
 		Dim rtn As UInt16
 		Dim sign_rpos As Integer = 0
 		Dim sign_wpos As Integer
-		Dim diff As Integer
+		Dim diff As Long
 		
 		' The current position is needed to work out the move distance.
 		rtn = CPMotor_PP_CurrentPosition(Slot, CByte(Id), sign_rpos)
@@ -101,7 +101,7 @@ Partial Public Class Form1
 		End If
 		text_wpos.Text = sign_wpos.ToString()
 		
-		diff = sign_wpos - sign_rpos
+		diff = CLng(sign_wpos) - sign_rpos
 		' The last three values scale with the move length: a 100000-count move passes 100,
 		' 1000 and 100. A zero-length move passes zeros.
 		rtn = CPMotor_PP_MotionMove(Slot, CByte(Id), CByte(1), CByte(1), _

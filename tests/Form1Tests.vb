@@ -133,6 +133,16 @@ Public Class Form1Tests
 	End Sub
 
 	<Fact>
+	Public Sub Move_FromOneEndToTheOtherInOneStep()
+		Initial()
+		Dim bar As TrackBar = Ctl(Of TrackBar)("bar_wpos")
+		bar.Value = bar.Maximum
+		bar.Value = bar.Minimum
+		Assert.Equal("-2147483648", Ctl(Of TextBox)("text_wpos").Text)
+		Assert.Equal(Integer.MinValue, Position(0, 1))
+	End Sub
+
+	<Fact>
 	Public Sub Readout_ShowsWhereTheMotorIs_AndAFailedReadChangesNothing()
 		Initial()
 		Ctl(Of TrackBar)("bar_wpos").Value = 100
