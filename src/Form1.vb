@@ -127,12 +127,15 @@ Partial Public Class Form1
 		rtn = CPMotor_AddMotor(Slot, CByte(Id), CType(1,UInt16), CType(200,UInt16), CType(Type, CPMotor.MOTOR_MANUFACTURER) )
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_AddMotor Error " & rtn.ToString())
+               CPMotor_ShutdownMaster(Slot)
                Return
            End If
 		
 		rtn = CPMotor_InitMotor(Slot, CByte(Id), CType(100,UInt16))
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_InitMotor Error " & rtn.ToString())
+               CPMotor_CloseMotor(Slot, CByte(Id))
+               CPMotor_ShutdownMaster(Slot)
                Return
            End If
 		

@@ -22,6 +22,7 @@ Public Class Form1Tests
 		For slot As Byte = 0 To 8
 			CPMotor_ShutdownMaster(slot)
 		Next
+		SilentNodes.Clear()
 	End Sub
 
 	Private Function Ctl(Of T)(name As String) As T
@@ -111,7 +112,7 @@ Public Class Form1Tests
 	End Sub
 
 	<Fact>
-	Public Sub Initial_OnAMasterAlreadyInitialized_ShowsTheErrorAndLocksNothing()
+	Public Sub Initial_WhenACallFails_ShowsTheErrorAndLocksNothing_AndCanBeRetried()
 		CPMotor_InitMaster(MASTERMODULE.OSAI_100LE, 0, BAUDRATE.BAUD_500K)
 		Assert.Equal("CPMotor_InitMaster Error " & ERR_MASTER_ALREADY_INITIALIZED, Initial())
 		Assert.Equal(ERR_MOTOR_NOT_ADDED, CPMotor_PP_CurrentPosition(0, 1, 0))
@@ -119,6 +120,13 @@ Public Class Form1Tests
 		Assert.True(Ctl(Of ComboBox)("combo_slot").Enabled)
 		Assert.False(Ctl(Of TrackBar)("bar_wpos").Enabled)
 		Assert.False(Ctl(Of Timer)("timer1").Enabled)
+
+		CPMotor_ShutdownMaster(0)
+		SilentNodes.Add(1)
+		Assert.Equal("CPMotor_InitMotor Error " & ERR_MOTOR_NOT_READY, Initial())
+		Assert.True(Ctl(Of Button)("btn_initial").Enabled)
+		SilentNodes.Clear()
+		Assert.Equal("AddMotor and InitMotor OK", Initial())
 	End Sub
 
 	<Fact>

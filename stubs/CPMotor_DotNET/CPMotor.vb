@@ -41,6 +41,9 @@ Namespace CPMotor_DotNET
 		' The initialized masters by slot, each with its motors by node.
 		Private Shared ReadOnly Masters As New Dictionary(Of Byte, Dictionary(Of Byte, Motor))
 
+		' Nodes where no drive answers, so InitMotor fails there. Empty: a drive answers on every node.
+		Public Shared ReadOnly SilentNodes As New HashSet(Of Byte)
+
 		Public Shared Function CPMotor_InitMaster(masterModule As MASTERMODULE, slot As Byte, baud As BAUDRATE) As UInt16
 			If Masters.ContainsKey(slot) Then Return ERR_MASTER_ALREADY_INITIALIZED
 			Masters(slot) = New Dictionary(Of Byte, Motor)
@@ -57,6 +60,7 @@ Namespace CPMotor_DotNET
 			Dim m As Motor = Nothing
 			Dim rtn As UInt16 = Find(slot, node, m)
 			If rtn <> 0 Then Return rtn
+			If SilentNodes.Contains(node) Then Return ERR_MOTOR_NOT_READY
 			m.Ready = True
 			m.Position = 0
 			Return 0
