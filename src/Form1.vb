@@ -40,13 +40,13 @@ Partial Public Class Form1
 	Private Sub Form1_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
 		Dim rtn As UInt16
 		
-		rtn = CPMotor_MotionStop(Slot, CByte(Id), 300)
+		rtn = CPMotor_MotionStop(Slot, Id, 300)
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_MotionStop Error " & rtn.ToString())
                Return
            End If
 		
-		rtn = CPMotor_CloseMotor(Slot, CByte(Id))
+		rtn = CPMotor_CloseMotor(Slot, Id)
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_CloseMotor Error " & rtn.ToString())
                Return
@@ -75,7 +75,7 @@ Partial Public Class Form1
 	
 	Private Sub combo_motorid_SelectedIndexChanged(sender As Object, e As EventArgs) Handles combo_motorid.SelectedIndexChanged
 		' Node numbers start at 1, so list index 0 means node 1.
-		Id = CByte( (combo_motorid.SelectedIndex+1) )
+		Id = CByte(combo_motorid.SelectedIndex+1)
 	End Sub
 
 	'------------------------------------------------------------------------------------------------------------------
@@ -86,7 +86,7 @@ Partial Public Class Form1
 		Dim diff As Long
 		
 		' The current position is needed to work out the move distance.
-		rtn = CPMotor_PP_CurrentPosition(Slot, CByte(Id), sign_rpos)
+		rtn = CPMotor_PP_CurrentPosition(Slot, Id, sign_rpos)
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_PP_CurrentPosition Error " & rtn.ToString())
                Return
@@ -95,16 +95,16 @@ Partial Public Class Form1
 		If bar_wpos.Value > 0 Then
 			' Slider steps are scaled by 65536, kept within Int32: slider 1 gives 65535, -1
 			' gives -65536, and -32768 gives exactly Int32.MinValue.
-			sign_wpos = CType(bar_wpos.Value * 65536 -1, Integer)
+			sign_wpos = bar_wpos.Value * 65536 -1
 		Else
-			sign_wpos = CType(bar_wpos.Value * 65536, Integer)
+			sign_wpos = bar_wpos.Value * 65536
 		End If
 		text_wpos.Text = sign_wpos.ToString()
 		
 		diff = CLng(sign_wpos) - sign_rpos
 		' The last three values scale with the move length: a 100000-count move passes 100,
 		' 1000 and 100. A zero-length move passes zeros.
-		rtn = CPMotor_PP_MotionMove(Slot, CByte(Id), CByte(1), CByte(1), _
+		rtn = CPMotor_PP_MotionMove(Slot, Id, 1, 1, _
 		                sign_wpos, CType( Abs(diff/1000), UInt32), CType( Abs(diff/100), UInt32), CType( Abs(diff/1000), UInt32) )
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_PP_MotionMove Error " & rtn.ToString())
@@ -124,17 +124,17 @@ Partial Public Class Form1
                Return
            End If
 		
-		rtn = CPMotor_AddMotor(Slot, CByte(Id), CType(1,UInt16), CType(200,UInt16), CType(Type, CPMotor.MOTOR_MANUFACTURER) )
+		rtn = CPMotor_AddMotor(Slot, Id, 1, 200, CType(Type, CPMotor.MOTOR_MANUFACTURER) )
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_AddMotor Error " & rtn.ToString())
                CPMotor_ShutdownMaster(Slot)
                Return
            End If
 		
-		rtn = CPMotor_InitMotor(Slot, CByte(Id), CType(100,UInt16))
+		rtn = CPMotor_InitMotor(Slot, Id, 100)
            If rtn <> 0 Then
                MessageBox.Show("CPMotor_InitMotor Error " & rtn.ToString())
-               CPMotor_CloseMotor(Slot, CByte(Id))
+               CPMotor_CloseMotor(Slot, Id)
                CPMotor_ShutdownMaster(Slot)
                Return
            End If
@@ -156,14 +156,14 @@ Partial Public Class Form1
 		Dim sign_rpos As Integer = 0
 		Dim rtn As UInt16
 		
-		rtn = CPMotor_PP_CurrentPosition(Slot, CByte(Id), sign_rpos)
+		rtn = CPMotor_PP_CurrentPosition(Slot, Id, sign_rpos)
            ' Failed reads are skipped quietly, so no message box pops up on every tick.
            If rtn = 0 Then
 			' show position on form1
 			text_rpos.Text = sign_rpos.ToString()
 			' Inverse of the slider scaling; "/" divides as Double and CType rounds to the
 			' nearest step.
-			bar_rpos.Value = CType( (sign_rpos/65536), Integer)
+			bar_rpos.Value = CType(sign_rpos/65536, Integer)
 		End If
 	End Sub
 End Class
